@@ -62,12 +62,12 @@ Public Class Form1
 
                         wmi_info.AppendChild(wmi_subinfo)
                     Next param
-                    ' count only advances once a class has been read without an exception.
-                    count = count + 1
                 Catch ex As Exception
                     ' After a failed class, the loop goes on with the next one.
                     MsgBox("[WMI_Requests] Fout tijdens ophalen van " & itm & vbCrLf & "Foutmelding: " & ex.Message)
                 End Try
+                ' count advances for every class, failed or not, so the three arrays stay in step.
+                count = count + 1
             Next itm
             'Monitor info bepalen
             '---------------------------------------------------------------------------------------------------

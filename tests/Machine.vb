@@ -35,6 +35,15 @@ Friend Module Machine
     End Sub
 
     ''' <summary>
+    ''' Writes a WMI repository of these classes, each a Class element, and points WMI_REPOSITORY at it.
+    ''' </summary>
+    Sub WmiRepository(ParamArray classes() As String)
+        Dim file As String = Path.Combine(TempFolder(), "wmi.xml")
+        IO.File.WriteAllText(file, "<Repository>" & String.Concat(classes) & "</Repository>")
+        Environment.SetEnvironmentVariable("WMI_REPOSITORY", file)
+    End Sub
+
+    ''' <summary>
     ''' Runs action, closing every message box that it shows, and gives back their texts in order.
     ''' </summary>
     Function Boxes(ByVal action As Action) As List(Of String)
