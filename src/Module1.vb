@@ -242,7 +242,8 @@ Module Module1
             CreateParam("StartTime") = strTime
             CreateParam("DaysOfWeek") = intDate
             Dim outParams As ManagementBaseObject = Scheduler.InvokeMethod("Create", CreateParam, Nothing)
-            If returnValue.ToString <> "0" Then
+            returnValue = outParams("ReturnValue")
+            If returnValue.ToString = "0" Then
                 CreateTask = True
             End If
         Catch ex As Exception
