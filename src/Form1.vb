@@ -89,7 +89,7 @@ Public Class Form1
                     ' without a Control subkey is skipped.
                     subKeyControl = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\DISPLAY\" & subKeyInstance & "\" & subKeyInstances(0) & "\Control")
                     If Not subKeyControl Is Nothing Then ' IF subkey with EDID is found then get EDID from the registry
-                        subKeyControl = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\DISPLAY\" & subKeyInstance & "\" & subKeyInstances(0) & "\Device Parameters", True)
+                        subKeyControl = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\DISPLAY\" & subKeyInstance & "\" & subKeyInstances(0) & "\Device Parameters")
                         Dim o As Object
                         o = subKeyControl.GetValue("EDID")
                         If IsArray(o) Then
@@ -103,14 +103,14 @@ Public Class Form1
                                 ' Per EDID, a descriptor block starts with three zero bytes.
                                 ' The fourth byte is the block tag.
                                 If CBool((o(i).ToString = "0")) And CBool((o(i + 1).ToString = "0")) And CBool((o(i + 2).ToString = "0")) Then 'eerste byte is d.m.v 0 0 0 aangegeven dat dit een byte blok is
-                                    ' Tag 255 is the monitor serial number block. Bytes i+4 to
-                                    ' i+14 hold its text.
+                                    ' Tag 255 is the monitor serial number block. Bytes i+5 to
+                                    ' i+17 hold its text.
                                     If CBool((o(i + 3).ToString = "255")) Then ' 09 serienummer
                                         Dim byteIndex As Integer
-                                        For byteIndex = 1 To 11
-                                            ' Zero bytes are dropped. Unlike the name loop, a
-                                            ' line feed byte is kept here.
-                                            If o(i + 3 + byteIndex) > 0 Then
+                                        For byteIndex = 1 To 14
+                                            ' As in the name loop, zero bytes and the line feed
+                                            ' (10) that ends the serial are dropped.
+                                            If o(i + 3 + byteIndex) > 0 And Not o(i + 3 + byteIndex) = 10 Then
                                                 monitorSerial = monitorSerial & Chr(o(i + 3 + byteIndex))
                                             End If
                                         Next byteIndex
@@ -118,8 +118,8 @@ Public Class Form1
                                         Dim byteIndex As Integer
                                         For byteIndex = 1 To 14
                                             ' Zero bytes and the line feed (10) that ends the
-                                            ' name are dropped. Space padding is kept, so the
-                                            ' model can end in spaces.
+                                            ' name are dropped. The space padding after it is
+                                            ' trimmed when the model is written.
                                             If o(i + 3 + byteIndex) > 0 And Not o(i + 3 + byteIndex) = 10 Then
                                                 monitorInfo = monitorInfo & Chr(o(i + 3 + byteIndex))
                                             End If
@@ -137,9 +137,9 @@ Public Class Form1
 
                             Dim monitorInfo_xml As XmlNode = doc.CreateElement("Monitor")
                             Dim model As XmlNode = doc.CreateElement("Model")
-                            model.InnerText = monitorInfo
+                            model.InnerText = monitorInfo.TrimEnd()
                             Dim serial As XmlNode = doc.CreateElement("SerialNumber")
-                            serial.InnerText = monitorSerial
+                            serial.InnerText = monitorSerial.TrimEnd()
                             monitorInfo_xml.AppendChild(model)
                             monitorInfo_xml.AppendChild(serial)
 
@@ -166,9 +166,16 @@ Public Class Form1
                 root.AppendChild(drivesInfo)
                 driveslist = IO.Directory.GetLogicalDrives
                 For drivenumbers = 0 To IO.Directory.GetLogicalDrives.Length - 1
-                    ' Drive letters A and B are skipped. HardDiskNumber counts only the
-                    ' letters from C on, starting at 0.
+                    ' Drive letters A and B are skipped. HardDiskNumber is the number of the
+                    ' physical disk that holds the letter's partition; a letter on no disk
+                    ' partition (CD, network drive) gets -1, which no disk has.
                     If driveslist(drivenumbers).Chars(0) >= "C" Then
+                        HardDiskNumber = -1
+                        For Each link As System.Management.ManagementObject In New System.Management.ManagementObjectSearcher("SELECT * FROM Win32_LogicalDiskToPartition").Get()
+                            If link("Dependent").ToString.EndsWith("""" & driveslist(drivenumbers).Substring(0, 2) & """") Then
+                                HardDiskNumber = CInt(Split(Split(link("Antecedent"), "Disk #")(1), ",")(0))
+                            End If
+                        Next
                         Dim objSerial As New cSerial
                         Dim FirmwareRev As String
                         Dim SerialNumber As String
@@ -196,8 +203,6 @@ Public Class Form1
                             driveInfo.AppendChild(revision)
 
                         End If
-
-                        HardDiskNumber = HardDiskNumber + 1
                     End If
                 Next
             Catch ex As Exception

@@ -17,7 +17,7 @@ Public Class Form1Tests
 
     <Fact>
     Sub MaakXmlWritesMonitorsAndCpus()
-        AddMonitor(DisplayKey(), "DELA06A", True, Edid("DELL U2410" & vbLf & "  ", "F525M0AS12" & vbLf & "  "))
+        AddMonitor(DisplayKey(), "DELA06A", True, Edid("DELL U2410" & vbLf & "  ", "F525M0AS12C" & vbLf & " "))
         CpuidData("ProcessorName=Intel Core 2 Duo E8400", "ProcessorCodeName=Wolfdale", "ProcessorSpecification=E8400 @ 3.00GHz",
                   "ProcessorPackage=LGA775", "ProcessorStepping=E0", "InstructionSets=MMX SSE SSE2 X86_64",
                   "CoreClockFrequency=3000", "CoreClockMultiplier=9", "NorthBridgeVendor=Intel", "NorthBridgeModel=P45",
@@ -28,7 +28,7 @@ Public Class Form1Tests
 
         Assert.Equal("Done", boxes.Last())
         Dim doc As XmlDocument = Written()
-        Assert.Equal("<Monitors><Monitor><Model>DELL U2410  </Model><SerialNumber>F525M0AS12</SerialNumber></Monitor></Monitors>",
+        Assert.Equal("<Monitors><Monitor><Model>DELL U2410</Model><SerialNumber>F525M0AS12C</SerialNumber></Monitor></Monitors>",
                      doc.SelectSingleNode("/ComputerInfo/Monitors").OuterXml)
         Assert.Equal("<CPUs><CPU><Model>Intel Core 2 Duo E8400</Model><CodeName>Wolfdale</CodeName><Specs>E8400 @ 3.00GHz</Specs>" &
                      "<Package>LGA775</Package><Revision>E0</Revision><InstructionSet>MMX , SSE, SSE2, x86-64</InstructionSet>" &
