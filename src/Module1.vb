@@ -7,13 +7,14 @@ Module Module1
     Public Function readFile(ByVal filepath As String) As String
 
         Dim returnstring As String = ""
+        Dim reader As System.IO.StreamReader = Nothing
 
         Try
 
             ' A missing file and an empty file both yield "", so callers cannot tell them apart by
             ' the result.
             If File.Exists(filepath) Then
-                Dim reader As System.IO.StreamReader = File.OpenText(filepath)
+                reader = File.OpenText(filepath)
                 returnstring = reader.ReadToEnd()
                 reader.Close()
                 reader = Nothing
@@ -23,6 +24,7 @@ Module Module1
             End If
 
         Catch ex As Exception
+            If reader IsNot Nothing Then reader.Close()
             MsgBox("[getTextFileContent] fout bij lezen '" & filepath & "': " & ex.Message)
             returnstring = ""
         End Try
@@ -33,19 +35,22 @@ Module Module1
     Public Function writeFile(ByVal filepath As String, ByVal content() As Byte) As Boolean
 
         Dim result As Boolean = True
+        Dim writer As FileStream = Nothing
 
         Try
-            ' An existing file is never overwritten. The message is shown, but the function still
-            ' returns True.
+            ' An existing file is never overwritten. The message is shown, and the function returns
+            ' False.
             If Not File.Exists(filepath) Then
-                Dim writer As FileStream = File.Create(filepath)
+                writer = File.Create(filepath)
                 writer.Write(content, 0, content.Length)
                 writer.Close()
                 writer = Nothing
             Else
                 MsgBox("[writeBinaryFileContent] fout bij maken '" & filepath & "': bestand bestaat al")
+                result = False
             End If
         Catch ex As Exception
+            If writer IsNot Nothing Then writer.Close()
             MsgBox("[writeBinaryFileContent] fout bij schrijven '" & filepath & "': " & ex.Message)
             result = False
         End Try
@@ -57,7 +62,7 @@ Module Module1
     Public Function writeFile(ByVal filepath As String, ByVal content As String) As Boolean
         Dim result As Boolean = True
         Try
-            ' As with the binary overload, an existing file is left untouched and True is still
+            ' As with the binary overload, an existing file is left untouched and False is
             ' returned.
             If Not File.Exists(filepath) Then
                 Dim writer As StreamWriter = File.CreateText(filepath)
@@ -67,6 +72,7 @@ Module Module1
                 writer = Nothing
             Else
                 MsgBox("[writeTextFileContent] fout bij maken '" & filepath & "': bestand bestaat al")
+                result = False
             End If
         Catch ex As Exception
             MsgBox("[writeTextFileContent] fout bij schrijven '" & filepath & "': " & ex.Message)
@@ -80,12 +86,13 @@ Module Module1
     Public Function readBinaryFile(ByVal filepath As String) As Byte()
 
         Dim bin() As Byte
+        Dim fs As FileStream = Nothing
         Try
-            Dim fs As New FileStream(filepath, FileMode.Open)
+            fs = New FileStream(filepath, FileMode.Open)
             Dim br As New BinaryReader(fs)
             ' The array is sized to the stream length, so a 10-byte file gives indices 0 to 9. A
-            ' length above Int32.MaxValue overflows CInt, and the caught exception makes the
-            ' function return Nothing.
+            ' length above Int32.MaxValue overflows CInt, and the caught exception closes the file
+            ' and makes the function return Nothing.
             bin = New Byte(CInt(br.BaseStream.Length) - 1) {}
             br.Read(bin, 0, CInt(br.BaseStream.Length))
             br.Close()
@@ -96,6 +103,7 @@ Module Module1
             Return bin
 
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
             MsgBox("[readBinaryFile] fout in functie bij openen '" & filepath & "' (gevolgen worden gelogd door de aanroeper van deze functie): " & ex.Message)
             Return Nothing
         End Try
@@ -104,8 +112,9 @@ Module Module1
 
     Public Function readTextFile(ByVal filepath As String, ByVal fileMode As System.IO.FileMode, ByVal fileAccess As System.IO.FileAccess, ByVal fileSharing As System.IO.FileShare) As String
         Dim result As String
+        Dim fs As FileStream = Nothing
         Try
-            Dim fs As New FileStream(filepath, fileMode, fileAccess, fileSharing)
+            fs = New FileStream(filepath, fileMode, fileAccess, fileSharing)
             Dim buff As Byte() = New Byte(0) {}
             Dim content As String = ""
             ' The file is read one byte at a time, and each nonzero byte becomes one character
@@ -124,6 +133,7 @@ Module Module1
             Return result
 
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
             MsgBox("[readBinaryFile] fout in functie bij openen '" & filepath & "' (gevolgen worden gelogd door de aanroeper van deze functie): " & ex.Message)
             Return Nothing
         End Try
