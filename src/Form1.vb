@@ -102,10 +102,10 @@ Public Class Form1
                             For i = 0 To UBound(o) - 4
                                 ' Per EDID, a descriptor block starts with three zero bytes.
                                 ' The fourth byte is the block tag.
-                                If CBool((o(i).ToString = "0")) And CBool((o(i + 1).ToString = "0")) And CBool((o(i + 2).ToString = "0")) Then 'eerste byte is d.m.v 0 0 0 aangegeven dat dit een byte blok is
+                                If o(i).ToString = "0" And o(i + 1).ToString = "0" And o(i + 2).ToString = "0" Then 'eerste byte is d.m.v 0 0 0 aangegeven dat dit een byte blok is
                                     ' Tag 255 is the monitor serial number block. Bytes i+5 to
                                     ' i+17 hold its text.
-                                    If CBool((o(i + 3).ToString = "255")) Then ' 09 serienummer
+                                    If o(i + 3).ToString = "255" Then ' 09 serienummer
                                         Dim byteIndex As Integer
                                         For byteIndex = 1 To 14
                                             ' As in the name loop, zero bytes and the line feed
@@ -114,7 +114,7 @@ Public Class Form1
                                                 monitorSerial = monitorSerial & Chr(o(i + 3 + byteIndex))
                                             End If
                                         Next byteIndex
-                                    ElseIf CBool((o(i + 3).ToString = "252")) Then 'fc-> Display name
+                                    ElseIf o(i + 3).ToString = "252" Then 'fc-> Display name
                                         Dim byteIndex As Integer
                                         For byteIndex = 1 To 14
                                             ' Zero bytes and the line feed (10) that ends the
