@@ -116,7 +116,6 @@ Module Module1
         Try
             fs = New FileStream(filepath, fileMode, fileAccess, fileSharing)
             Dim buff As Byte() = New Byte(0) {}
-            Dim content As String = ""
             ' The file is read one byte at a time, and each nonzero byte becomes one character
             ' through Chr. Zero bytes are dropped, and multi-byte sequences are not combined.
             While fs.Read(buff, 0, buff.Length) > 0
@@ -253,7 +252,7 @@ Module Module1
             CreateParam("DaysOfWeek") = intDate
             Dim outParams As ManagementBaseObject = Scheduler.InvokeMethod("Create", CreateParam, Nothing)
             returnValue = outParams("ReturnValue")
-            If returnValue.ToString = "0" Then
+            If returnValue = 0 Then
                 CreateTask = True
             End If
         Catch ex As Exception
