@@ -37,16 +37,16 @@ Public Class Form1
             For Each itm As String In wmi.strWMIValues
                 Try
                     ' With no scope given, the query runs against the default WMI namespace.
-                    Dim var As System.Management.ManagementObjectSearcher = New System.Management.ManagementObjectSearcher("SELECT * FROM " & itm)
+                    Dim searcher As System.Management.ManagementObjectSearcher = New System.Management.ManagementObjectSearcher("SELECT * FROM " & itm)
                     Dim wmi_info As XmlNode = doc.CreateElement(wmi.strXMLnames(count))
                     ' The section element is appended before the query runs in Get, so a class
                     ' that fails while being read still leaves its element behind.
                     root.AppendChild(wmi_info)
-                    Dim param As System.Management.ManagementObject
-                    For Each param In var.Get()
+                    Dim instance As System.Management.ManagementObject
+                    For Each instance In searcher.Get()
                         Dim wmi_subinfo As XmlNode = doc.CreateElement(wmi.strXMLsubnames(count))
                         Dim prop As System.Management.PropertyData
-                        For Each prop In param.Properties
+                        For Each prop In instance.Properties
                             ' Every property becomes a child element named after the property,
                             ' even when it has no value.
                             Dim val As XmlNode = doc.CreateElement(prop.Name)
@@ -61,7 +61,7 @@ Public Class Form1
                         Next prop
 
                         wmi_info.AppendChild(wmi_subinfo)
-                    Next param
+                    Next instance
                 Catch ex As Exception
                     ' After a failed class, the loop goes on with the next one.
                     MsgBox("[WMI_Requests] Fout tijdens ophalen van " & itm & vbCrLf & "Foutmelding: " & ex.Message)
@@ -241,7 +241,7 @@ Public Class Form1
                     Dim CPUInfo As XmlNode
                     Dim Model As XmlNode
                     Dim CodeName As XmlNode
-                    Dim strInstructionSet As XmlNode
+                    Dim InstructionSet As XmlNode
                     Dim Specification As XmlNode
                     Dim Package As XmlNode
                     Dim Revision As XmlNode
@@ -324,9 +324,9 @@ Public Class Form1
                         cInstrSet = cInstrSet & ", x86-64"
                     End If
 
-                    strInstructionSet = doc.CreateElement("InstructionSet")
-                    strInstructionSet.InnerText = cInstrSet
-                    CPUInfo.AppendChild(strInstructionSet)
+                    InstructionSet = doc.CreateElement("InstructionSet")
+                    InstructionSet.InnerText = cInstrSet
+                    CPUInfo.AppendChild(InstructionSet)
                     'Clockspeed
                     fFreq = oCPUID.GetProcessorCoreClockFrequency(nProcessor, nCoreFreq)
 
@@ -386,12 +386,12 @@ Public Class Form1
                     Dim modSPDindex As XmlNode
                     Dim modSlotNumber As XmlNode
 
-                    Dim nModulesNumberString As XmlNode
+                    Dim NumberOfSPDModules As XmlNode
                     nMemoryModuleType = 0
                     nSPDnumber = oCPUID.GetNumberOfSPDModules
-                    nModulesNumberString = doc.CreateElement("NumberOfSPDModules")
-                    nModulesNumberString.InnerText = nSPDnumber.ToString
-                    Memorymodules.AppendChild(nModulesNumberString)
+                    NumberOfSPDModules = doc.CreateElement("NumberOfSPDModules")
+                    NumberOfSPDModules.InnerText = nSPDnumber.ToString
+                    Memorymodules.AppendChild(NumberOfSPDModules)
 
                     ' The four values are filled in by this call. nSlotSelected is a bit mask
                     ' with one bit per slot.
@@ -441,13 +441,13 @@ Public Class Form1
 
                     End If
 
-                    Dim nSlotsNumberString As XmlNode = doc.CreateElement("NumberOfMemorySlots")
-                    nSlotsNumberString.InnerText = nSlotsNumber.ToString
-                    Memorymodules.AppendChild(nSlotsNumberString)
+                    Dim NumberOfMemorySlots As XmlNode = doc.CreateElement("NumberOfMemorySlots")
+                    NumberOfMemorySlots.InnerText = nSlotsNumber.ToString
+                    Memorymodules.AppendChild(NumberOfMemorySlots)
 
-                    Dim nModulesNumberRunningString As XmlNode = doc.CreateElement("UsedModuleSlots")
-                    nModulesNumberRunningString.InnerText = nModulesNumber.ToString
-                    Memorymodules.AppendChild(nModulesNumberRunningString)
+                    Dim UsedModuleSlots As XmlNode = doc.CreateElement("UsedModuleSlots")
+                    UsedModuleSlots.InnerText = nModulesNumber.ToString
+                    Memorymodules.AppendChild(UsedModuleSlots)
 
                     ' SPD module n is paired with the nth packed slot name, not with bit n of
                     ' the mask.
